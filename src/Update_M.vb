@@ -64,6 +64,10 @@ Module Update_M
     End Sub
 
     Public sDownloadPath As String = My.Application.Info.DirectoryPath & "\Update"
+    ' VerTools.exe <exe name without extension> <application caption> [other info, comma-separated]
+    Sub Main(ByVal args() As String)
+        Check_One_Update(args(0), args(1), If(args.Length > 2, args(2), ""))
+    End Sub
     Public Sub Check_One_Update(ByVal sExeName_NoExt As String, ByVal sAppInfo As String, ByVal sOtherInfo As String)
         Dim frmUpdate As New frm_Update
         frmUpdate.sExeName_NoExt = sExeName_NoExt

@@ -2,7 +2,6 @@ Imports System.Xml.Serialization
 Imports System.Net.Sockets
 Imports System.IO
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports MicrocodeShared.MicrocodeStrIoClass
 
 ''' <summary>
 ''' Shared helpers that keep the update list in step with the server folders. Rows carry mode,
@@ -99,8 +98,8 @@ Public Class VerTools
         Dim stime As String = Format(DateTime.Now, "HH:mm:ss")
         Dim sLogMsg As String = ""
 
-        sT1 = GetS.RIni(FilePath, "Update", "T1", "00:00:00")
-        sT2 = GetS.RIni(FilePath, "Update", "T2", "23:55:00")
+        sT1 = RiniMb(FilePath, "Update", "T1", "00:00:00")
+        sT2 = RiniMb(FilePath, "Update", "T2", "23:55:00")
 
         '如果今后要全天无顾忌的更新则要检查更新时间范围
         If stime >= sT1 And stime <= sT2 Then
@@ -111,9 +110,9 @@ Public Class VerTools
         End If
 
         '是不是可以在我这个门店升级：门店校验
-        sMd = GetS.RIni(FilePath, "Update", "MD", "ALL")
+        sMd = RiniMb(FilePath, "Update", "MD", "ALL")
         '是不是可以在我这个门店 更新 我的方案：方案校验
-        sBm = GetS.RIni(FilePath, "Update", "BM", "ALL")
+        sBm = RiniMb(FilePath, "Update", "BM", "ALL")
 
         sLogMsg = vbCrLf & "【门店升级检测消息】(" & sSc & ")(" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & ")" & vbCrLf
         ' The scheme (BM) is checked before the store (MD). A scheme miss logs only the header.
@@ -409,8 +408,8 @@ Public Class VerTools
             sFileName = Path.GetFileName(f)
             sExt = Path.GetExtension(f)
             If UCase(sExt) = ".RAR" Then
-                sNewFileName = GetS.GetPartnew(sFileName, 1, "[", "]", "")
-                sNewVer = GetS.GetPartnew(sFileName, 2, "[", "]", "")
+                sNewFileName = GetPartnew(sFileName, 1, "[", "]", "")
+                sNewVer = GetPartnew(sFileName, 2, "[", "]", "")
                 sMode = Path.GetFileName(sPath)
                 'sMode :1/2/3/4/5.....
                 'sFileName:CJ5008.rar[2.10.5053]
@@ -425,8 +424,8 @@ Public Class VerTools
                     For Each dr As DataRow In dRowUpdate
                         '已经有这个方案
                         '看看文件存在不存在 CJ5008.Rar[2.10.4040]
-                        sOldFileName = GetS.GetPartnew(dr("oldfile"), 1, "[", "]", "")
-                        sVer = GetS.GetPartnew(dr("oldfile"), 2, "[", "]", "")
+                        sOldFileName = GetPartnew(dr("oldfile"), 1, "[", "]", "")
+                        sVer = GetPartnew(dr("oldfile"), 2, "[", "]", "")
                         If UCase(sNewFileName) = UCase(sOldFileName) Then
 
                             sDealMsg = "门店编号【" & sSc & "】升级文件:" & sFileName & "(" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & ")" & vbCrLf
@@ -440,7 +439,7 @@ Public Class VerTools
 
                                 dr("newfile") = sFileName  '这里应该写成新的文件的最新版本的文件
                                 dVerTab.AcceptChanges()
-                                GetS.WIni(sIniFile, sMode & "_" & sNewFileName, sSc, Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " 升级:[原来 " & sOldFileName & " " & sVer & "] 现在 " & sFileName)
+                                WiniMb(sIniFile, sMode & "_" & sNewFileName, sSc, Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " 升级:[原来 " & sOldFileName & " " & sVer & "] 现在 " & sFileName)
                                 sDealMsg = sDealMsg & " 需要升级:[原来 " & sOldFileName & " " & sVer & "] 现在 " & sFileName & vbCrLf
                             Else
                                 sDealMsg = sDealMsg & " 不需要升级:[原来 " & sOldFileName & " " & sVer & "] 现在 " & sFileName & vbCrLf
@@ -460,7 +459,7 @@ Public Class VerTools
                         dRowNew("op") = "NEW"
                         dVerTab.Rows.Add(dRowNew)
                         dVerTab.AcceptChanges()
-                        GetS.WIni(sIniFile, sMode & "_" & sNewFileName, sSc, Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " 升级:[原来 没有升级包] 现在 " & sFileName)
+                        WiniMb(sIniFile, sMode & "_" & sNewFileName, sSc, Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " 升级:[原来 没有升级包] 现在 " & sFileName)
                         sDealMsg = sDealMsg & " 升级:[原来 没有升级包] 现在 " & sFileName & vbCrLf
                     End If
                 Else
@@ -471,7 +470,7 @@ Public Class VerTools
                     dRow("op") = "NEW"
                     dVerTab.Rows.Add(dRow)
                     dVerTab.AcceptChanges()
-                    GetS.WIni(sIniFile, sMode & "_" & sNewFileName, sSc, Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " 升级:[原来 没有升级包] 现在 " & sFileName)
+                    WiniMb(sIniFile, sMode & "_" & sNewFileName, sSc, Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & " 升级:[原来 没有升级包] 现在 " & sFileName)
                     sDealMsg = sDealMsg & " 升级:[原来 没有升级包] 现在 " & sFileName & vbCrLf
                 End If
 
@@ -768,7 +767,7 @@ Public Class VerTools
     ''' Returns the Nwz-th text between Cpart1 and the next Cpart2, or Cdefault if there is none.
     ''' "[Up][2.40.1096].Rar" with 2, [ and ] gives "2.40.1096".
     ''' </summary>
-    Public Function GetPartnew(ByVal CString As String, ByVal Nwz As Integer, ByVal Cpart1 As String, ByVal Cpart2 As String, ByVal Cdefault As String) As String
+    Public Shared Function GetPartnew(ByVal CString As String, ByVal Nwz As Integer, ByVal Cpart1 As String, ByVal Cpart2 As String, ByVal Cdefault As String) As String
         Dim bflag As Integer
         Dim bpart_all As String = Cdefault
         Dim bpart_nwz As Integer = 1

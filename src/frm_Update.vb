@@ -75,7 +75,7 @@ Public Class frm_Update
         Try
 
 
-            Dim dVerTab As DataTable = VerTools.Update_M.createVerTab
+            Dim dVerTab As DataTable = Update_M.createVerTab
 
             Dim sNewVerFile As String
             Dim bNewVer As Boolean
@@ -84,7 +84,7 @@ Public Class frm_Update
 
             '获取本地所有的版本文件信息生成一个序列化字符串
 
-            VerTools.Update_M.GetLocalVerFile_Single(dVerTab, Me.sExeName_NoExt)
+            Update_M.GetLocalVerFile_Single(dVerTab, Me.sExeName_NoExt)
             Dim bX() = ZipDbClass.DSClass.ZipDataTable(dVerTab)
 
             '发送到服务器进行比对,取得比对后的数据
@@ -255,7 +255,7 @@ Public Class frm_Update
                     End If
                 Next
                 ss1.ExtractAll(sUPdatePath & "\App")
-                VerTools.Update_M.CopyCallMain()
+                Update_M.CopyCallMain()
                 Try
                     My.Computer.FileSystem.DeleteDirectory(sUPdatePath & "\downloadupdate", FileIO.DeleteDirectoryOption.DeleteAllContents)
                 Catch ex As Exception
