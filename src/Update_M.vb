@@ -20,7 +20,7 @@ Module Update_M
     ''' <param name="sExeMode"></param>
     ''' <remarks></remarks>
     Sub GetLocalVerFile_Single(ByRef dVerTab As DataTable, ByVal sExeMode As String)
-        Dim sOriFile As String = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".Exe"
+        Dim sOriFile As String = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".exe"
 
         ' An empty result means the file is missing or its version could not be read, and then no
         ' row is added.

@@ -14,7 +14,7 @@ Public Class VerTools
         ' sExeMode.
         Dim dRow As DataRow
         Dim str As String
-        str = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".Exe"
+        str = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".exe"
         Dim sNewVer As String = GetFileVerV2(str, "")
         ' Without a readable version no row is added.
         If sNewVer.Length <= 0 Then Exit Sub
