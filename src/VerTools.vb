@@ -889,7 +889,7 @@ Public Class VerTools
     Public Function GetAppPath() As String
         Dim CurPath As String
         CurPath = System.Reflection.Assembly.GetCallingAssembly.GetName.CodeBase
-        GetAppPath = System.IO.Path.GetDirectoryName(CurPath)
+        GetAppPath = System.IO.Path.GetDirectoryName(New Uri(CurPath).LocalPath)
     End Function
 #End Region
 
