@@ -2,13 +2,20 @@
 
 Public Class StartTests
     <Fact>
-    Public Sub StartShowsTheCaptionInTheDialog()
+    Public Sub StartShowsTheCaptionAndQuitClosesTheDialog()
         Dim sShown As String = Nothing
+        Dim bStillOpen As Boolean = False
         Dim onIdle As EventHandler =
             Sub()
                 Dim f = Application.OpenForms.OfType(Of frm_Update)().FirstOrDefault()
-                If f IsNot Nothing Then
+                If f Is Nothing Then Return
+                If sShown Is Nothing Then
                     sShown = f.Controls.Find("lab_Sm", True)(0).Text
+                    CType(f.Controls.Find("butt_quit", True)(0), Button).PerformClick()
+                ElseIf Not f.Visible Then
+                    Return
+                Else
+                    bStillOpen = True
                     f.Close()
                 End If
             End Sub
@@ -19,5 +26,6 @@ Public Class StartTests
             RemoveHandler Application.Idle, onIdle
         End Try
         Assert.Equal("正在检测【门店系统】的应用更新", sShown)
+        Assert.False(bStillOpen)
     End Sub
 End Class
