@@ -13,10 +13,7 @@ Public Class VerToolsTests
     End Sub
 
     Private Shared Function VerTab(ParamArray rows()() As String) As DataTable
-        Dim dt As New DataTable()
-        For Each c As String In {"mode", "oldfile", "newfile", "op", "other"}
-            dt.Columns.Add(c, GetType(String))
-        Next
+        Dim dt As DataTable = Update_M.createVerTab()
         For Each r() As String In rows
             dt.Rows.Add(r(0), r(1), "", "", "")
         Next
@@ -24,11 +21,11 @@ Public Class VerToolsTests
         Return dt
     End Function
 
-    ''' <summary>Lays empty packages under sRoot\sMode, with setup.ini holding the given lines.</summary>
+    ''' <summary>Lays empty packages under sRoot\server\sMode; setup.ini holds the given lines, then an all-day window.</summary>
     Private Function Folder(ByVal sMode As String, ByVal sSetup As String, ParamArray sFiles() As String) As String
         Dim sDir As String = Path.Combine(sRoot, "server", sMode)
         Directory.CreateDirectory(sDir)
-        File.WriteAllText(Path.Combine(sDir, "setup.ini"), "[Update]" & vbCrLf & "T1=00:00:00" & vbCrLf & "T2=23:59:59" & vbCrLf & sSetup)
+        File.WriteAllText(Path.Combine(sDir, "setup.ini"), "[Update]" & vbCrLf & sSetup & vbCrLf & "T1=00:00:00" & vbCrLf & "T2=23:59:59")
         For Each f As String In sFiles
             File.WriteAllText(Path.Combine(sDir, f), "")
         Next
@@ -76,8 +73,7 @@ Public Class VerToolsTests
     <InlineData("MD=100-199", True)>
     <InlineData("MD=200-299,300", False)>
     Public Sub CheckUpdateAdmitsAFolderOnlyWithinItsSetup(ByVal sSetup As String, ByVal bAdmitted As Boolean)
-        Dim sDir As String = Folder("Shop", "", "[Up][1.0].Rar")
-        If sSetup.StartsWith("T1") Then File.WriteAllText(sDir & "\setup.ini", "[Update]" & vbCrLf & sSetup) Else File.AppendAllText(sDir & "\setup.ini", sSetup)
+        Folder("Shop", sSetup, "[Up][1.0].Rar")
         Dim dt As DataTable = VerTab()
 
         VerTools.CheckUpdate(dt, sRoot & "\server", "0150", "SC")
