@@ -103,10 +103,12 @@ Module Update_M
     End Sub
 
     Sub KillApp(ByVal sname As String)
-        ' The name is given without ".exe". If no process matches, nothing is killed.
+        ' The name is given without ".exe". If no process matches, nothing is killed. Each one is
+        ' waited for, since Kill returns before the process has exited and released its file.
         Dim thisProcessArray As Process() = Process.GetProcessesByName(sname)
         For Each thisProcess As Process In thisProcessArray
             thisProcess.Kill()
+            thisProcess.WaitForExit()
         Next thisProcess
     End Sub
 

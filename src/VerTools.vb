@@ -431,11 +431,11 @@ Public Class VerTools
                             sDealMsg = "门店编号【" & sSc & "】升级文件:" & sFileName & "(" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & ")" & vbCrLf
                             sDealMsg = sDealMsg & "-------------------------------" & vbCrLf
                             bIsFind = False
-                            ' Versions compare as strings, character by character. "2.40.1103"
-                            ' beats "2.40.1096" at the first differing character, so each segment
-                            ' needs the same digit count to order numerically. An upgraded row
-                            ' keeps an empty op, and only its newfile marks it.
-                            If sNewVer > sVer Then
+                            ' Versions compare segment by segment as numbers, so 2.40.1103 and
+                            ' 2.40.10000 are both above 2.40.1096. Of several newer packages the
+                            ' highest is kept. An upgraded row keeps an empty op, and only its
+                            ' newfile marks it.
+                            If IsNewerVer(sNewVer, sVer) AndAlso IsNewerVer(sNewVer, GetPartnew(dr("newfile").ToString(), 2, "[", "]", "")) Then
 
                                 dr("newfile") = sFileName  '这里应该写成新的文件的最新版本的文件
                                 dVerTab.AcceptChanges()
@@ -480,6 +480,15 @@ Public Class VerTools
             WriteFileLocalPath(sPath, sDealMsg, "APP")
         Next
     End Sub
+
+    ''' <summary>True when package version sNew is above sOld. Dotted numbers compare segment by
+    ''' segment, so 1.10 is above 1.9; other forms compare as text.</summary>
+    Private Shared Function IsNewerVer(ByVal sNew As String, ByVal sOld As String) As Boolean
+        Dim vNew As Version = Nothing
+        Dim vOld As Version = Nothing
+        If Version.TryParse(sNew, vNew) AndAlso Version.TryParse(sOld, vOld) Then Return vNew > vOld
+        Return sNew > sOld
+    End Function
 
     '增加数据保存方案
     Public Shared Function RiniMb(ByVal sPathFile As String, ByVal sSection As String, ByVal sKey As String, Optional ByVal sDefaultValue As String = "") As String
@@ -550,8 +559,7 @@ Public Class VerTools
     End Function
     ''' <summary>
     ''' When the section is absent, appends the section and the key, creating the file if needed;
-    ''' otherwise rewrites through SaveOther. ERR covers failures here only. SaveOther handles its
-    ''' own errors, so the result is OK even if that rewrite fails.
+    ''' otherwise rewrites through SaveOther. ERR covers failures here and in SaveOther's rewrite.
     ''' </summary>
     Public Shared Function WiniMb(ByVal sPathFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sKeyValue As String) As String
         Dim sAllCont As String
@@ -600,9 +608,8 @@ Public Class VerTools
         Dim sReadData As String
         Dim sw As StreamWriter = Nothing
 
-        ' The path is rooted, so the temporary copy sits at the root of the current drive. Any
-        ' file already there is deleted, and two rewrites at once would share it.
-        sNew = "\__Ini__.txt"
+        ' Each rewrite gets its own temporary file in the user's temp folder.
+        sNew = System.IO.Path.GetTempFileName()
         If System.IO.File.Exists(sNew) = True Then
             System.IO.File.Delete(sNew)
         End If
@@ -663,7 +670,7 @@ Public Class VerTools
             System.IO.File.Copy(sNew, sPathFile, True)
         Catch ex As Exception
             MsgBox(ex.ToString())
-
+            Throw
         Finally
             If Not sr Is Nothing Then
                 sr.Close()

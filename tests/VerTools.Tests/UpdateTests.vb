@@ -93,6 +93,21 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub CallMainHasExitedWhenKillAppReturns()
+        Dim sCallMain As String = Path.Combine(service.sFolder, "CallMain")
+        File.Copy("/bin/sleep", sCallMain)
+        ' Several rounds, since one killed without a wait has often exited already.
+        For i As Integer = 1 To 8
+            Dim pRunning As Process = Process.Start(sCallMain, "60")
+            Threading.Thread.Sleep(100)
+
+            Update_M.KillApp("CallMain")
+
+            Assert.True(pRunning.HasExited)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ServiceDownShowsLoginError()
         Assert.Contains("登陆升级服务器发生错误!!", CheckForUpdate("AppsNewer", "localhost:1"))
     End Sub

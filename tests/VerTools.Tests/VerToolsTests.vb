@@ -38,12 +38,13 @@ Public Class VerToolsTests
 
     <Fact>
     Public Sub CheckUpdateMarksNewerNewAndDeletedPackagesAndDropsTheRest()
-        Dim sShop As String = Folder("Shop", "", "[Up][2.40.1096].Rar", "[Up][2.40.1103].Rar", "[Pos][1.0.1].Rar", "[Same][3.0].Rar")
-        Dim dt As DataTable = VerTab({"Shop", "[Up][2.40.1096].Rar"}, {"Shop", "[Same][3.0].Rar"}, {"Shop", "[Gone][1.0].Rar"}, {"Old", "[Tool][1.0].Rar"})
+        Dim sShop As String = Folder("Shop", "", "[Up][2.40.1096].Rar", "[Up][2.40.1103].Rar", "[Pos][1.0.1].Rar", "[Same][3.0].Rar", "[Big][1.8].Rar", "[Big][1.9].Rar", "[Big][1.10].Rar")
+        Dim dt As DataTable = VerTab({"Shop", "[Up][2.40.1096].Rar"}, {"Shop", "[Same][3.0].Rar"}, {"Shop", "[Gone][1.0].Rar"}, {"Old", "[Tool][1.0].Rar"}, {"Shop", "[Big][1.8].Rar"})
 
         VerTools.CheckUpdate(dt, sRoot & "\server", "0000", "SC")
 
         Assert.Equal({"Old [Tool][1.0].Rar  DEL",
+                      "Shop [Big][1.8].Rar [Big][1.10].Rar ",
                       "Shop [Gone][1.0].Rar  DEL",
                       "Shop [Pos][1.0.1].Rar [Pos][1.0.1].Rar NEW",
                       "Shop [Up][2.40.1096].Rar [Up][2.40.1103].Rar "}, Rows(dt))
@@ -85,6 +86,7 @@ Public Class VerToolsTests
     Public Sub IniKeysAreAppendedInsertedBeforeTheNextHeaderAndReplacedInPlace()
         Dim sIni As String = sRoot & "\a.ini"
         Assert.False(VerTools.CheckSection(sIni, "A"))
+        File.WriteAllText("/__Ini__.txt", "another rewrite's copy")
 
         VerTools.WiniMb(sIni, "A", "k1", "1")
         VerTools.WiniMb(sIni, "B", "k1", "2")
@@ -97,6 +99,8 @@ Public Class VerToolsTests
         Assert.True(VerTools.CheckSection(sIni, "B"))
         Assert.True(New VerTools().CheckKey(sIni, "B", "k1"))
         Assert.False(New VerTools().CheckKey(sIni, "B", "k2"))
+        Assert.Equal("another rewrite's copy", File.ReadAllText("/__Ini__.txt"))
+        File.Delete("/__Ini__.txt")
     End Sub
 
     <Fact>
