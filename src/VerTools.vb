@@ -608,8 +608,8 @@ Public Class VerTools
         Dim sReadData As String
         Dim sw As StreamWriter = Nothing
 
-        ' Each rewrite gets its own temporary file in the user's temp folder.
-        sNew = System.IO.Path.GetTempFileName()
+        ' Each rewrite gets its own temporary file, under a new name in the user's temp folder.
+        sNew = System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ini")
         If System.IO.File.Exists(sNew) = True Then
             System.IO.File.Delete(sNew)
         End If
