@@ -58,9 +58,8 @@ Module Update_M
     Public Sub DropForm_No_Title(ByVal ptr_Handle As IntPtr)
         ' The mouse capture is released first so that the system move loop can take over the drag.
         ReleaseCapture()
-        ' 0xF012 is SC_MOVE (0xF010) plus HTCAPTION (2), so the window moves as if its title bar
-        ' were dragged.
-        SendMessage(ptr_Handle, WM_SYSCOMMAND, &HF012, 0)
+        ' SC_MOVE plus HTCAPTION moves the window as if its title bar were dragged.
+        SendMessage(ptr_Handle, WM_SYSCOMMAND, SC_MOVE + HTCAPTION, 0)
     End Sub
 
     Public sDownloadPath As String = My.Application.Info.DirectoryPath & "\Update"
@@ -125,12 +124,8 @@ Module Update_M
             If Not My.Computer.FileSystem.FileExists(sFile) Then
                 Return ""
             End If
-            Dim sVer As String = ""
-            Dim FInfo As New System.IO.FileInfo(sFile)
-
-            Dim aA As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(sFile)
-            sVer = "[" & System.IO.Path.GetFileNameWithoutExtension(sFile) & "][" & aA.ProductVersion.ToString & "].Rar"
-            Return sVer
+            Dim vInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(sFile)
+            Return "[" & System.IO.Path.GetFileNameWithoutExtension(sFile) & "][" & vInfo.ProductVersion.ToString & "].Rar"
 
         Catch ex As Exception
             Return ""
