@@ -13,14 +13,14 @@ Public Class VerTools
         ' Adds one row for this program's own exe, with mode taken from the file name part of
         ' sExeMode.
         Dim dRow As DataRow
-        Dim str As String
-        str = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".exe"
-        Dim sNewVer As String = GetFileVerV2(str, "")
+        Dim sOriFile As String
+        sOriFile = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".exe"
+        Dim sOldFile As String = GetFileVerV2(sOriFile, "")
         ' Without a readable version no row is added.
-        If sNewVer.Length <= 0 Then Exit Sub
+        If sOldFile.Length <= 0 Then Exit Sub
         dRow = dVerTab.NewRow()
         dRow("mode") = Path.GetFileName(sExeMode)
-        dRow("oldfile") = sNewVer
+        dRow("oldfile") = sOldFile
         dRow("newfile") = ""
         dRow("op") = ""
         dRow("other") = ""
@@ -43,12 +43,9 @@ Public Class VerTools
         Try
             If My.Computer.FileSystem.FileExists(sFile) = False Then Return "" '文件不存在返回空串
 
-            Dim sNewFile As String = ""
-            Dim fil As FileInfo = New FileInfo(sFile)
             Dim vId As FileVersionInfo
             vId = FileVersionInfo.GetVersionInfo(sFile)  '获取文件的指定信息
-            sNewFile = "[" & Path.GetFileNameWithoutExtension(sFile) & "]" & "[" & vId.ProductVersion.ToString() & "].Rar"
-            Return sNewFile
+            Return "[" & Path.GetFileNameWithoutExtension(sFile) & "]" & "[" & vId.ProductVersion.ToString() & "].Rar"
         Catch ex As Exception
             Return ""
         End Try
@@ -139,11 +136,11 @@ Public Class VerTools
         If sList.Trim = "" Or UCase(sList) = "ALL" Then
             Return True
         Else
-            Dim mycsteam As String
-            Dim MycList() As String
-            MycList = sList.Split(",")
-            For Each mycsteam In MycList
-                If UCase(mycsteam) = UCase(sIn) Then
+            Dim sItem As String
+            Dim sItems() As String
+            sItems = sList.Split(",")
+            For Each sItem In sItems
+                If UCase(sItem) = UCase(sIn) Then
                     Return True
                 End If
             Next
@@ -156,15 +153,15 @@ Public Class VerTools
         If UCase(sList) = "ALL" Then Return True
         If UCase(sList) = "" Then Return True
 
-        Dim mycsteam As String
-        Dim MycList() As String
+        Dim sItem As String
+        Dim sItems() As String
         Dim scSingle() As String
         Dim iMini As Integer = 0
         Dim iMaxi As Integer = 0
-        MycList = sList.Split(",")
+        sItems = sList.Split(",")
         scSingle = Nothing
-        For Each mycsteam In MycList
-            scSingle = mycsteam.Split("-")
+        For Each sItem In sItems
+            scSingle = sItem.Split("-")
 
             If scSingle.Length > 1 Then
                 ' Val reads only the leading number, so "120-199" covers 120 to 199 inclusive and
@@ -177,7 +174,7 @@ Public Class VerTools
                     Return True
                 End If
             Else
-                If Val(sIn) = Val(mycsteam) Then
+                If Val(sIn) = Val(sItem) Then
                     Return True
                 End If
             End If
@@ -253,10 +250,8 @@ Public Class VerTools
     '响应日志太大
     Private Shared Sub checkFileSize(ByVal sFile As String)
         If My.Computer.FileSystem.FileExists(sFile) = False Then Exit Sub
-        Dim b As Boolean
         Dim FileSize As Long
         Dim FileInfo As System.IO.FileInfo = New System.IO.FileInfo(sFile)
-        b = FileInfo.Exists
         If FileInfo.Exists = False Then
             Exit Sub
         End If
@@ -562,10 +557,8 @@ Public Class VerTools
     ''' otherwise rewrites through SaveOther. ERR covers failures here and in SaveOther's rewrite.
     ''' </summary>
     Public Shared Function WiniMb(ByVal sPathFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sKeyValue As String) As String
-        Dim sAllCont As String
         Dim sRvalue As String
 
-        sAllCont = sKeyValue
         Dim sw As StreamWriter = Nothing
         Try
             Dim lb As Boolean = CheckSection(sPathFile, sSection)
@@ -747,7 +740,6 @@ Public Class VerTools
     Public Function GetAllPart(ByVal CString As String, ByVal Cpart1 As String, ByVal Cpart2 As String) As Integer
         Dim bflag As Integer
         Dim bpart_all As Integer = 0
-        Dim blenstr As Integer = Len(CString)
         Dim bLen1 As Integer = Len(Cpart1)
         Dim bLen2 As Integer = Len(Cpart2)
         Dim bposit As Integer
@@ -778,7 +770,6 @@ Public Class VerTools
         Dim bflag As Integer
         Dim bpart_all As String = Cdefault
         Dim bpart_nwz As Integer = 1
-        Dim blenstr As Integer = Len(CString)
         Dim bLen1 As Integer = Len(Cpart1)
         Dim bLen2 As Integer = Len(Cpart2)
         Dim bposit As Integer
