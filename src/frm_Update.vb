@@ -85,10 +85,10 @@ Public Class frm_Update
             '获取本地所有的版本文件信息生成一个序列化字符串
 
             Update_M.GetLocalVerFile_Single(dVerTab, Me.sExeName_NoExt)
-            Dim bX() = ZipDbClass.DSClass.ZipDataTable(dVerTab)
+            Dim bVerTab() = ZipDbClass.DSClass.ZipDataTable(dVerTab)
 
             '发送到服务器进行比对,取得比对后的数据
-            Dim bData() As Byte = RIp.RAcess.VerCheck("SC", "0000", sAppServerPath, bX, "END", sOtherInfo.Split(","))
+            Dim bData() As Byte = RIp.RAcess.VerCheck("SC", "0000", sAppServerPath, bVerTab, "END", sOtherInfo.Split(","))
             If bData Is Nothing Then
                 UpdateState("Nothing", "升级服务器拒绝访问", -1, -1)
                 WriteFile("【GetUPdate】返回Nothing,要到下一个终结点查看错误原因.")
@@ -246,15 +246,15 @@ Public Class frm_Update
 
             '解压下载目录下的升级包到新的升级文件下
 
-            Dim ss1 = New ZipFile(sUPdatePath & "\downloadupdate\" & sFile, System.Text.Encoding.Default)
+            Dim zFile = New ZipFile(sUPdatePath & "\downloadupdate\" & sFile, System.Text.Encoding.Default)
             Try
                 UpdateState("", "正在解压升级包...", -1, -1)
-                For Each zEntry As ZipEntry In ss1
+                For Each zEntry As ZipEntry In zFile
                     If Not IsInsideFolder(sUPdatePath & "\App", zEntry.FileName) Then
                         Throw New IOException("升级包中的文件路径无效:" & zEntry.FileName)
                     End If
                 Next
-                ss1.ExtractAll(sUPdatePath & "\App")
+                zFile.ExtractAll(sUPdatePath & "\App")
                 Update_M.CopyCallMain()
                 Try
                     My.Computer.FileSystem.DeleteDirectory(sUPdatePath & "\downloadupdate", FileIO.DeleteDirectoryOption.DeleteAllContents)
@@ -270,7 +270,7 @@ Public Class frm_Update
             Catch ex As Exception
                 UpdateState("Error", "解压程序错误:->" & sUPdatePath & "\downloadupdate\" & sFile & vbCrLf & ex.Message, -1, -1)
             Finally
-                ss1.Dispose()
+                zFile.Dispose()
             End Try
 
         End If
@@ -285,7 +285,7 @@ Public Class frm_Update
             Return False
         End Try
     End Function
-    Private Function DownLoadFileFromWeb(sBz As String, sPath As String, sFile As String, sSaveFileName As String, buffer As Long, sXx As String) As Boolean
+    Private Function DownLoadFileFromWeb(sBz As String, sPath As String, sFile As String, sSaveFileName As String, buffer As Long, sCaption As String) As Boolean
         Dim nFileLen As Long = -1
         Dim sTypeName As String = ""
 
